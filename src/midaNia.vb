@@ -1,0 +1,227 @@
+Module midaNia
+    ''' <summary>
+    ''' One rule parsed from netsh output. It is a Structure, so each lst.Add stores a copy and
+    ''' reusing Rec for the next rule does not change rows already added.
+    ''' </summary>
+    Private Structure minfSetting
+        Public strName As String
+        Public strEnabled As String
+        Public strDirection As String
+        Public strProfile As String
+        Public strGroup As String
+        Public strIpLocal As String
+        Public strIpRemote As String
+        Public strProtcol As String
+        Public strPortLocal As String
+        Public strPortRemote As String
+        Public strEdgeTraversal As String
+        Public strAllowed As String
+    End Structure
+
+    Sub Main()
+        '----------------------------
+        '  CS_カスタム
+        '----------------------------
+        Dim strArgs() As String = Nothing
+        Dim strAppName As String = System.IO.Path.GetFileName(
+            System.Reflection.Assembly.GetExecutingAssembly().Location
+        )
+        Dim strMsg As String = ""
+        '///CSV項目変数
+        Dim Rec As New minfSetting
+        Dim lst As New List(Of minfSetting)
+        '///共通変数
+        Dim strLOG As String = ""
+        Dim strAppPath As String = basFile.pGetAppPath()
+        Dim strCsvFileName As String = "Firewall_List.csv"
+        Dim strOUT_Path As String = basFile.pAdd_PathFileNet(strAppPath, strCsvFileName)
+        Dim strResult As String = ""
+        Dim strIN As String = "" '入力値
+        Dim strItem As String = "" '一時使用項目
+        Dim intCnt As Integer = 0
+        Dim strTemp As String = ""
+        Dim strLine As String = ""
+        Dim sw As System.IO.StreamWriter = Nothing
+        Dim sr As System.IO.StreamReader = Nothing
+        Dim strCmd As String = ""
+
+        Dim strTempPath As String = basFile.pGetPath2Temp()
+        Dim strExFile_Send As String = basFile.pAdd_PathFileNet(
+            strTempPath, strCsvFileName & "_Send.csv")
+        Dim strExFile_Recive As String = basFile.pAdd_PathFileNet(
+            strTempPath, strCsvFileName & "_Recive.csv")
+
+        Console.WriteLine("Start..." & Now.ToString("yyyy/MM/dd HH:mm:ss"))
+        '///実行時引数があった場合には取得
+        strArgs = Environment.GetCommandLineArgs
+        '///Shift-JISで出力で作る 項目名を出力しておく
+        Try
+            '///受信 取得
+            basFile.pFileDelete(strExFile_Send, "")
+            ' The output is redirected through the shell into a temp file. Only Japanese-labelled
+            ' netsh output matches the labels tested below.
+            strCmd = "netsh advfirewall firewall show rule name=all dir=in > " & strExFile_Send
+            basComm.pRuncmd(strCmd)
+            basComm.pRetVal = basFile.pChk_File(strExFile_Send)
+            ' If the inbound file check fails, inbound rules are skipped but the outbound step
+            ' still runs.
+            If basComm.pRetVal = basComm.eRetCode.failed Then
+            Else
+                sr = New IO.StreamReader(strExFile_Send, System.Text.Encoding.GetEncoding("UTF-8"))
+                ' Cleared so that the first name line finds nothing pending to add.
+                Rec.strName = ""
+                Do
+                    strLine = sr.ReadLine()
+                    If IsNothing(strLine) Then Exit Do
+
+                    If strLine.Length = 0 Then
+                    Else
+                        ' A rule is only added when the next rule's name line arrives. The name
+                        ' test comes first, so a name that contains another label is still taken
+                        ' as the name.
+                        If strLine.IndexOf("規則名:") > -1 Then
+                            ' Fields not present in a block keep the value from the previous rule.
+                            If Rec.strName.Length = 0 Then
+                            Else
+                                lst.Add(Rec)
+                            End If
+                            Rec.strName = strLine.Replace("規則名:", "").Trim()
+                        ElseIf strLine.IndexOf("有効:") > -1 Then
+                            Rec.strEnabled = strLine.Replace("有効:", "").Trim()
+                        ElseIf strLine.IndexOf("方向:") > -1 Then
+                            ' The netsh value is not kept. The direction is fixed from the dir=in
+                            ' query.
+                            Rec.strDirection = "受信"
+                        ElseIf strLine.IndexOf("プロファイル:") > -1 Then
+                            Rec.strProfile = strLine.Replace("プロファイル:", "").Trim()
+                        ElseIf strLine.IndexOf("グループ:") > -1 Then
+                            Rec.strGroup = strLine.Replace("グループ:", "").Trim()
+                        ElseIf strLine.IndexOf("ローカル IP:") > -1 Then
+                            Rec.strIpLocal = strLine.Replace("ローカル IP:", "").Trim()
+                        ElseIf strLine.IndexOf("リモート IP:") > -1 Then
+                            Rec.strIpRemote = strLine.Replace("リモート IP:", "").Trim()
+                        ElseIf strLine.IndexOf("プロトコル:") > -1 Then
+                            Rec.strProtcol = strLine.Replace("プロトコル:", "").Trim()
+                        ElseIf strLine.IndexOf("ローカル ポート:") > -1 Then
+                            Rec.strPortLocal = strLine.Replace("ローカル ポート:", "").Trim()
+                        ElseIf strLine.IndexOf("リモート ポート:") > -1 Then
+                            Rec.strPortRemote = strLine.Replace("リモート ポート:", "").Trim()
+                        ElseIf strLine.IndexOf("エッジ トラバーサル:") > -1 Then
+                            Rec.strEdgeTraversal = strLine.Replace("エッジ トラバーサル:", "").Trim()
+                        ElseIf strLine.IndexOf("操作:") > -1 Then
+                            Rec.strAllowed = strLine.Replace("操作:", "").Trim()
+                        Else
+                        End If
+                    End If
+                Loop
+                ' The last rule has no following name line, so it is added here after end of file.
+                lst.Add(Rec)
+                sr.Close()
+            End If
+
+            '///送信 取得
+            strCmd = "netsh advfirewall firewall show rule name=all dir=out > " & strExFile_Recive
+            basComm.pRuncmd(strCmd)
+            basComm.pRetVal = basFile.pChk_File(strExFile_Recive)
+            If basComm.pRetVal = basComm.eRetCode.failed Then
+                ' Unlike the inbound step, this leaves the Try, so no list file is written and
+                ' inbound rows already read are not saved.
+                Exit Try
+            End If
+            sr = New IO.StreamReader(strExFile_Recive, System.Text.Encoding.GetEncoding("UTF-8"))
+            ' Reset so that the last inbound rule, already added at the end of the inbound loop,
+            ' is not added a second time when the first outbound name appears.
+            Rec.strName = ""
+            Do
+                strLine = sr.ReadLine()
+                If IsNothing(strLine) Then Exit Do
+
+                If strLine.Length = 0 Then
+                Else
+                    If strLine.IndexOf("規則名:") > -1 Then
+                        If Rec.strName.Length = 0 Then
+                        Else
+                            lst.Add(Rec)
+                        End If
+                        Rec.strName = strLine.Replace("規則名:", "").Trim()
+                    ElseIf strLine.IndexOf("有効:") > -1 Then
+                        Rec.strEnabled = strLine.Replace("有効:", "").Trim()
+                    ElseIf strLine.IndexOf("方向:") > -1 Then
+                        ' Fixed from the dir=out query, as with the inbound direction.
+                        Rec.strDirection = "送信"
+                    ElseIf strLine.IndexOf("プロファイル:") > -1 Then
+                        Rec.strProfile = strLine.Replace("プロファイル:", "").Trim()
+                    ElseIf strLine.IndexOf("グループ:") > -1 Then
+                        Rec.strGroup = strLine.Replace("グループ:", "").Trim()
+                    ElseIf strLine.IndexOf("ローカル IP:") > -1 Then
+                        Rec.strIpLocal = strLine.Replace("ローカル IP:", "").Trim()
+                    ElseIf strLine.IndexOf("リモート IP:") > -1 Then
+                        Rec.strIpRemote = strLine.Replace("リモート IP:", "").Trim()
+                    ElseIf strLine.IndexOf("プロトコル:") > -1 Then
+                        Rec.strProtcol = strLine.Replace("プロトコル:", "").Trim()
+                    ElseIf strLine.IndexOf("ローカル ポート:") > -1 Then
+                        Rec.strPortLocal = strLine.Replace("ローカル ポート:", "").Trim()
+                    ElseIf strLine.IndexOf("リモート ポート:") > -1 Then
+                        Rec.strPortRemote = strLine.Replace("リモート ポート:", "").Trim()
+                    ElseIf strLine.IndexOf("エッジ トラバーサル:") > -1 Then
+                        Rec.strEdgeTraversal = strLine.Replace("エッジ トラバーサル:", "").Trim()
+                    ElseIf strLine.IndexOf("操作:") > -1 Then
+                        Rec.strAllowed = strLine.Replace("操作:", "").Trim()
+                    Else
+                    End If
+                End If
+            Loop
+            lst.Add(Rec)
+            sr.Close()
+
+            '///保存
+            If lst.Count = 0 Then
+                Exit Try
+            End If
+            ' Sorted by direction descending, then rule name, then enabled state. The rows are
+            ' separated by tabs even though the file is named .csv.
+            Dim newLst = (From x In lst Order By x.strDirection Descending, x.strName, x.strEnabled).ToList()
+            ' False overwrites any earlier list. The file is written in Shift-JIS, not the UTF-8
+            ' used to read the temp files.
+            sw = New IO.StreamWriter(strOUT_Path, False, System.Text.Encoding.GetEncoding("Shift-JIS"))
+            strLine = "規則名" & vbTab & "有効" & vbTab & "方向" & vbTab & "プロファイル" & vbTab & "グループ"
+            strLine = strLine & vbTab & "ローカルIP" & vbTab & "リモートIP" & vbTab & "プロトコル" & vbTab & "ローカル.ポート" & vbTab & "リモート.ポート"
+            ' This header has twelve columns, one for each field written per row, and the last
+            ' column holds strAllowed.
+            strLine = strLine & vbTab & "エッジトラバーサル" & vbTab & "有効"
+            sw.WriteLine(strLine)
+
+            For intCnt = 0 To newLst.Count - 1
+                Rec = newLst(intCnt)
+                strLine = Rec.strName
+                strLine = strLine & vbTab & Rec.strEnabled
+                strLine = strLine & vbTab & Rec.strDirection
+                strLine = strLine & vbTab & Rec.strProfile
+                strLine = strLine & vbTab & Rec.strGroup
+                strLine = strLine & vbTab & Rec.strIpLocal
+                strLine = strLine & vbTab & Rec.strIpRemote
+                strLine = strLine & vbTab & Rec.strProtcol
+                strLine = strLine & vbTab & Rec.strPortLocal
+                strLine = strLine & vbTab & Rec.strPortRemote
+                strLine = strLine & vbTab & Rec.strEdgeTraversal
+                strLine = strLine & vbTab & Rec.strAllowed
+                sw.WriteLine(strLine)
+            Next
+            sw.Close()
+        Catch ex As Exception
+            strLOG = "ERROR : : midaNia : " & ex.Message
+            ' If the writer is already open, the error text becomes the last line of the partly
+            ' written list instead of going to the console.
+            If sw Is Nothing Then
+                Console.WriteLine(strLOG)
+            Else
+                sw.WriteLine(strLOG)
+                sw.Close()
+            End If
+        End Try
+
+        Console.WriteLine("End..." & Now.ToString("yyyy/MM/dd HH:mm:ss"))
+        Exit Sub
+    End Sub
+
+End Module
