@@ -19,6 +19,7 @@ Module midaNia
     End Structure
 
     Sub Main()
+        System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
         '----------------------------
         '  CS_カスタム
         '----------------------------
