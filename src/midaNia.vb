@@ -116,7 +116,7 @@ Module midaNia
                     End If
                 Loop
                 ' The last rule has no following name line, so it is added here after end of file.
-                lst.Add(Rec)
+                If Rec.strName.Length > 0 Then lst.Add(Rec)
                 sr.Close()
             End If
 
@@ -172,7 +172,7 @@ Module midaNia
                     End If
                 End If
             Loop
-            lst.Add(Rec)
+            If Rec.strName.Length > 0 Then lst.Add(Rec)
             sr.Close()
 
             '///保存
