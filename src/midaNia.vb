@@ -68,7 +68,7 @@ Module midaNia
             ' still runs.
             If basComm.pRetVal = basComm.eRetCode.failed Then
             Else
-                sr = New IO.StreamReader(strExFile_Send, System.Text.Encoding.GetEncoding("UTF-8"))
+                sr = New IO.StreamReader(strExFile_Send, System.Text.Encoding.GetEncoding("Shift-JIS"))
                 ' Cleared so that the first name line finds nothing pending to add.
                 Rec.strName = ""
                 Do
@@ -81,11 +81,13 @@ Module midaNia
                         ' test comes first, so a name that contains another label is still taken
                         ' as the name.
                         If strLine.IndexOf("規則名:") > -1 Then
-                            ' Fields not present in a block keep the value from the previous rule.
+                            ' Each rule starts from an empty record, so a field not present in its
+                            ' block stays empty.
                             If Rec.strName.Length = 0 Then
                             Else
                                 lst.Add(Rec)
                             End If
+                            Rec = New minfSetting
                             Rec.strName = strLine.Replace("規則名:", "").Trim()
                         ElseIf strLine.IndexOf("有効:") > -1 Then
                             Rec.strEnabled = strLine.Replace("有効:", "").Trim()
@@ -129,7 +131,7 @@ Module midaNia
                 ' inbound rows already read are not saved.
                 Exit Try
             End If
-            sr = New IO.StreamReader(strExFile_Recive, System.Text.Encoding.GetEncoding("UTF-8"))
+            sr = New IO.StreamReader(strExFile_Recive, System.Text.Encoding.GetEncoding("Shift-JIS"))
             ' Reset so that the last inbound rule, already added at the end of the inbound loop,
             ' is not added a second time when the first outbound name appears.
             Rec.strName = ""
@@ -144,6 +146,7 @@ Module midaNia
                         Else
                             lst.Add(Rec)
                         End If
+                        Rec = New minfSetting
                         Rec.strName = strLine.Replace("規則名:", "").Trim()
                     ElseIf strLine.IndexOf("有効:") > -1 Then
                         Rec.strEnabled = strLine.Replace("有効:", "").Trim()
@@ -182,14 +185,14 @@ Module midaNia
             ' Sorted by direction descending, then rule name, then enabled state. The rows are
             ' separated by tabs even though the file is named .csv.
             Dim newLst = (From x In lst Order By x.strDirection Descending, x.strName, x.strEnabled).ToList()
-            ' False overwrites any earlier list. The file is written in Shift-JIS, not the UTF-8
-            ' used to read the temp files.
+            ' False overwrites any earlier list. The file is written in Shift-JIS, the encoding
+            ' the temp files are read in.
             sw = New IO.StreamWriter(strOUT_Path, False, System.Text.Encoding.GetEncoding("Shift-JIS"))
             strLine = "規則名" & vbTab & "有効" & vbTab & "方向" & vbTab & "プロファイル" & vbTab & "グループ"
             strLine = strLine & vbTab & "ローカルIP" & vbTab & "リモートIP" & vbTab & "プロトコル" & vbTab & "ローカル.ポート" & vbTab & "リモート.ポート"
             ' This header has twelve columns, one for each field written per row, and the last
             ' column holds strAllowed.
-            strLine = strLine & vbTab & "エッジトラバーサル" & vbTab & "有効"
+            strLine = strLine & vbTab & "エッジトラバーサル" & vbTab & "操作"
             sw.WriteLine(strLine)
 
             For intCnt = 0 To newLst.Count - 1

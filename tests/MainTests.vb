@@ -40,7 +40,7 @@ Public Class MainTests
 
         Dim strLines() As String = File.ReadAllLines(strList, Encoding.GetEncoding("Shift-JIS"))
         Assert.Equal({
-            "規則名	有効	方向	プロファイル	グループ	ローカルIP	リモートIP	プロトコル	ローカル.ポート	リモート.ポート	エッジトラバーサル	有効",
+            "規則名	有効	方向	プロファイル	グループ	ローカルIP	リモートIP	プロトコル	ローカル.ポート	リモート.ポート	エッジトラバーサル	操作",
             String.Join(vbTab, outZ), String.Join(vbTab, inA), String.Join(vbTab, inB)}, strLines)
     End Sub
 
