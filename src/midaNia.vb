@@ -47,9 +47,9 @@ Module midaNia
         Dim strCmd As String = ""
 
         Dim strTempPath As String = basFile.pGetPath2Temp()
-        Dim strExFile_Send As String = basFile.pAdd_PathFileNet(
+        Dim strExFile_In As String = basFile.pAdd_PathFileNet(
             strTempPath, strCsvFileName & "_Send.csv")
-        Dim strExFile_Recive As String = basFile.pAdd_PathFileNet(
+        Dim strExFile_Out As String = basFile.pAdd_PathFileNet(
             strTempPath, strCsvFileName & "_Recive.csv")
 
         Console.WriteLine("Start..." & Now.ToString("yyyy/MM/dd HH:mm:ss"))
@@ -58,17 +58,17 @@ Module midaNia
         '///Shift-JISで出力で作る 項目名を出力しておく
         Try
             '///受信 取得
-            basFile.pFileDelete(strExFile_Send, "")
+            basFile.pFileDelete(strExFile_In, "")
             ' The output is redirected through the shell into a temp file. Only Japanese-labelled
             ' netsh output matches the labels tested below.
-            strCmd = "netsh advfirewall firewall show rule name=all dir=in > " & strExFile_Send
+            strCmd = "netsh advfirewall firewall show rule name=all dir=in > " & strExFile_In
             basComm.pRuncmd(strCmd)
-            basComm.pRetVal = basFile.pChk_File(strExFile_Send)
+            basComm.pRetVal = basFile.pChk_File(strExFile_In)
             ' If the inbound file check fails, inbound rules are skipped but the outbound step
             ' still runs.
             If basComm.pRetVal = basComm.eRetCode.failed Then
             Else
-                sr = New IO.StreamReader(strExFile_Send, System.Text.Encoding.GetEncoding("Shift-JIS"))
+                sr = New IO.StreamReader(strExFile_In, System.Text.Encoding.GetEncoding("Shift-JIS"))
                 ' Cleared so that the first name line finds nothing pending to add.
                 Rec.strName = ""
                 Do
@@ -123,15 +123,15 @@ Module midaNia
             End If
 
             '///送信 取得
-            strCmd = "netsh advfirewall firewall show rule name=all dir=out > " & strExFile_Recive
+            strCmd = "netsh advfirewall firewall show rule name=all dir=out > " & strExFile_Out
             basComm.pRuncmd(strCmd)
-            basComm.pRetVal = basFile.pChk_File(strExFile_Recive)
+            basComm.pRetVal = basFile.pChk_File(strExFile_Out)
             If basComm.pRetVal = basComm.eRetCode.failed Then
                 ' Unlike the inbound step, this leaves the Try, so no list file is written and
                 ' inbound rows already read are not saved.
                 Exit Try
             End If
-            sr = New IO.StreamReader(strExFile_Recive, System.Text.Encoding.GetEncoding("Shift-JIS"))
+            sr = New IO.StreamReader(strExFile_Out, System.Text.Encoding.GetEncoding("Shift-JIS"))
             ' Reset so that the last inbound rule, already added at the end of the inbound loop,
             ' is not added a second time when the first outbound name appears.
             Rec.strName = ""
