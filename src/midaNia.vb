@@ -15,7 +15,7 @@ Module midaNia
         Public strPortLocal As String
         Public strPortRemote As String
         Public strEdgeTraversal As String
-        Public strAllowed As String
+        Public strAction As String
     End Structure
 
     Sub Main()
@@ -112,7 +112,7 @@ Module midaNia
                         ElseIf strLine.IndexOf("エッジ トラバーサル:") > -1 Then
                             Rec.strEdgeTraversal = strLine.Replace("エッジ トラバーサル:", "").Trim()
                         ElseIf strLine.IndexOf("操作:") > -1 Then
-                            Rec.strAllowed = strLine.Replace("操作:", "").Trim()
+                            Rec.strAction = strLine.Replace("操作:", "").Trim()
                         Else
                         End If
                     End If
@@ -170,7 +170,7 @@ Module midaNia
                     ElseIf strLine.IndexOf("エッジ トラバーサル:") > -1 Then
                         Rec.strEdgeTraversal = strLine.Replace("エッジ トラバーサル:", "").Trim()
                     ElseIf strLine.IndexOf("操作:") > -1 Then
-                        Rec.strAllowed = strLine.Replace("操作:", "").Trim()
+                        Rec.strAction = strLine.Replace("操作:", "").Trim()
                     Else
                     End If
                 End If
@@ -191,7 +191,7 @@ Module midaNia
             strLine = "規則名" & vbTab & "有効" & vbTab & "方向" & vbTab & "プロファイル" & vbTab & "グループ"
             strLine = strLine & vbTab & "ローカルIP" & vbTab & "リモートIP" & vbTab & "プロトコル" & vbTab & "ローカル.ポート" & vbTab & "リモート.ポート"
             ' This header has twelve columns, one for each field written per row, and the last
-            ' column holds strAllowed.
+            ' column holds strAction.
             strLine = strLine & vbTab & "エッジトラバーサル" & vbTab & "操作"
             sw.WriteLine(strLine)
 
@@ -208,7 +208,7 @@ Module midaNia
                 strLine = strLine & vbTab & Rec.strPortLocal
                 strLine = strLine & vbTab & Rec.strPortRemote
                 strLine = strLine & vbTab & Rec.strEdgeTraversal
-                strLine = strLine & vbTab & Rec.strAllowed
+                strLine = strLine & vbTab & Rec.strAction
                 sw.WriteLine(strLine)
             Next
             sw.Close()
