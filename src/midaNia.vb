@@ -11,7 +11,7 @@ Module midaNia
         Public strGroup As String
         Public strIpLocal As String
         Public strIpRemote As String
-        Public strProtcol As String
+        Public strProtocol As String
         Public strPortLocal As String
         Public strPortRemote As String
         Public strEdgeTraversal As String
@@ -104,7 +104,7 @@ Module midaNia
                         ElseIf strLine.IndexOf("リモート IP:") > -1 Then
                             Rec.strIpRemote = strLine.Replace("リモート IP:", "").Trim()
                         ElseIf strLine.IndexOf("プロトコル:") > -1 Then
-                            Rec.strProtcol = strLine.Replace("プロトコル:", "").Trim()
+                            Rec.strProtocol = strLine.Replace("プロトコル:", "").Trim()
                         ElseIf strLine.IndexOf("ローカル ポート:") > -1 Then
                             Rec.strPortLocal = strLine.Replace("ローカル ポート:", "").Trim()
                         ElseIf strLine.IndexOf("リモート ポート:") > -1 Then
@@ -162,7 +162,7 @@ Module midaNia
                     ElseIf strLine.IndexOf("リモート IP:") > -1 Then
                         Rec.strIpRemote = strLine.Replace("リモート IP:", "").Trim()
                     ElseIf strLine.IndexOf("プロトコル:") > -1 Then
-                        Rec.strProtcol = strLine.Replace("プロトコル:", "").Trim()
+                        Rec.strProtocol = strLine.Replace("プロトコル:", "").Trim()
                     ElseIf strLine.IndexOf("ローカル ポート:") > -1 Then
                         Rec.strPortLocal = strLine.Replace("ローカル ポート:", "").Trim()
                     ElseIf strLine.IndexOf("リモート ポート:") > -1 Then
@@ -204,7 +204,7 @@ Module midaNia
                 strLine = strLine & vbTab & Rec.strGroup
                 strLine = strLine & vbTab & Rec.strIpLocal
                 strLine = strLine & vbTab & Rec.strIpRemote
-                strLine = strLine & vbTab & Rec.strProtcol
+                strLine = strLine & vbTab & Rec.strProtocol
                 strLine = strLine & vbTab & Rec.strPortLocal
                 strLine = strLine & vbTab & Rec.strPortRemote
                 strLine = strLine & vbTab & Rec.strEdgeTraversal
