@@ -23,11 +23,6 @@ Module midaNia
         '----------------------------
         '  CS_カスタム
         '----------------------------
-        Dim strArgs() As String = Nothing
-        Dim strAppName As String = System.IO.Path.GetFileName(
-            System.Reflection.Assembly.GetExecutingAssembly().Location
-        )
-        Dim strMsg As String = ""
         '///CSV項目変数
         Dim Rec As New minfSetting
         Dim lst As New List(Of minfSetting)
@@ -36,11 +31,7 @@ Module midaNia
         Dim strAppPath As String = basFile.pGetAppPath()
         Dim strCsvFileName As String = "Firewall_List.csv"
         Dim strOUT_Path As String = basFile.pAdd_PathFileNet(strAppPath, strCsvFileName)
-        Dim strResult As String = ""
-        Dim strIN As String = "" '入力値
-        Dim strItem As String = "" '一時使用項目
         Dim intCnt As Integer = 0
-        Dim strTemp As String = ""
         Dim strLine As String = ""
         Dim sw As System.IO.StreamWriter = Nothing
         Dim sr As System.IO.StreamReader = Nothing
@@ -53,8 +44,6 @@ Module midaNia
             strTempPath, strCsvFileName & "_Recive.csv")
 
         Console.WriteLine("Start..." & Now.ToString("yyyy/MM/dd HH:mm:ss"))
-        '///実行時引数があった場合には取得
-        strArgs = Environment.GetCommandLineArgs
         '///Shift-JISで出力で作る 項目名を出力しておく
         Try
             '///受信 取得
